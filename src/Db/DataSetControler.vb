@@ -7,7 +7,7 @@ Namespace Db
   ' DaoControllerの基底
   '   各プロジェクトには、このクラスを継承したDaoControllerが作られる
   '   T型はTableDataSet<Table, Key>を継承している必要がある
-  Friend MustInherit Class DataSetControler(Of T As {ITableDataSet, New})
+  Public MustInherit Class DataSetControler(Of T As {ITableDataSet, New})
     Implements IDataSetControler(Of T)
 
     ''' <summary>
@@ -43,7 +43,7 @@ Namespace Db
       End Try
     End Sub
 
-    Public Function getData() As List(Of T) Implements IDataSetControler(Of T).getData
+    Overloads Public Function getData() As List(Of T) Implements IDataSetControler(Of T).getData
       Return Me.dataSet
     End Function
 

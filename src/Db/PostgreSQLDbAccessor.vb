@@ -26,7 +26,7 @@ Namespace Db
         .AppendFormat("User Id={0};", aUserId)
         .AppendFormat("Password={0};", aPassword)
         .AppendFormat("Database={0};", aDatabaseName)
-        .AppendFormat("Encoding=UNICODE")
+        .AppendFormat("Encoding=UTF8")
       End With
 
       ' The connection is created closed, and Connect opens it. Values are placed into the string
@@ -105,7 +105,7 @@ Namespace Db
           Case FieldType.fieldTypes.dateType
             ftype = DbType.Date
           Case FieldType.fieldTypes.timestmpType
-            ftype = DbType.DateTime
+            ftype = DbType.DateTime2
           Case FieldType.fieldTypes.boolType
             ftype = DbType.Boolean
           Case FieldType.fieldTypes.numericType
@@ -172,7 +172,7 @@ Namespace Db
           Case FieldType.fieldTypes.dateType
             ftype = DbType.Date
           Case FieldType.fieldTypes.timestmpType
-            ftype = DbType.DateTime
+            ftype = DbType.DateTime2
           Case FieldType.fieldTypes.boolType
             ftype = DbType.Boolean
           Case FieldType.fieldTypes.numericType
