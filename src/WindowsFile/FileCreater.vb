@@ -19,15 +19,14 @@ Namespace Global.CommonClassLib.WindowsFile
     End Sub
 
     Public Sub Complete()
-      Me.writer.Dispose()
-      Me.writer = Nothing
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
       If Me.writer IsNot Nothing Then
         Me.writer.Dispose()
         Me.writer = Nothing
       End If
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+      Me.Complete()
     End Sub
   End Class
 End Namespace
