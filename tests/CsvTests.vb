@@ -92,6 +92,12 @@ Public Class CsvTests
     Assert.Equal({"1,,"}, File.ReadAllLines(path))
     csv.ToCSV(True)
     Assert.Equal({"id,name,note", "1,,"}, File.ReadAllLines(path))
+
+    Dim name As String = "a,""b""" & Environment.NewLine & "c"
+    row("name") = name
+    csv.ToCSV(True)
+    csv.FromCSV()
+    Assert.Equal({"1", name, ""}, csv.MyDataTable.Rows.Cast(Of DataRow).Single().ItemArray)
   End Sub
 
   <Fact>

@@ -29,11 +29,11 @@ Namespace Csv
         'ヘッダーに列名を書き込む
         Dim column As DataColumn = Nothing
         For Each column In aTable.Columns
-          columnNames.Add(column.ColumnName)
+          columnNames.Add(Me.QuoteField(column.ColumnName))
         Next
 
         Dim strForOutput As String() = CType(columnNames.ToArray(GetType(String)), String())
-        ' Names are joined unquoted, in column order.
+        ' Names are joined in column order, quoted as QuoteField says.
         Dim strReadLine As String = String.Join(",", strForOutput)
 
         MyBase.WriteLine(strReadLine)
@@ -66,7 +66,7 @@ Namespace Csv
             ' DBNull and Nothing both become empty fields, so when read back they return as empty
             ' strings.
             If (IsDBNull(itemData) = False) AndAlso (IsNothing(itemData) = False) Then
-              itemDatas.Add(CType(itemData, String))
+              itemDatas.Add(Me.QuoteField(CType(itemData, String)))
             Else
               itemDatas.Add(String.Empty)
             End If
@@ -89,6 +89,17 @@ Namespace Csv
       Next
 
     End Sub
+
+    ''' <summary>
+    ''' A field holding a comma, a quote or a line break is quoted, with its quotes doubled, so that
+    ''' it reads back as one field.
+    ''' </summary>
+    Private Function QuoteField(ByVal aValue As String) As String
+      If aValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then
+        Return aValue
+      End If
+      Return """" & aValue.Replace("""", """""") & """"
+    End Function
 
   End Class
 
@@ -115,7 +126,7 @@ Namespace Csv
       MyBase.BeginRead()
       Try
         'ヘッダ行からカラム名を読み込み
-        Dim strReadLine As String = MyBase.ReadLine()
+        Dim strReadLine As String = Me.ReadRecord()
         ' If the line read is Nothing, SplitCSVString returns Nothing and the loop below throws.
         Dim strSplitValues As String() = Me.SplitCSVString(strReadLine)
 
@@ -149,14 +160,14 @@ Namespace Csv
       MyBase.BeginRead()
       Try
         'ヘッダー行は読み込まない
-        MyBase.ReadLine()
+        Me.ReadRecord()
 
         With aTargetTable
           .Rows.Clear()
           Dim rowCount As Integer = 0
           Dim isEof As Boolean = False
           While (isEof = False)
-            Dim strReadLine As String = MyBase.ReadLine()
+            Dim strReadLine As String = Me.ReadRecord()
             rowCount += 1
 
             If IsNothing(strReadLine) Then
@@ -204,9 +215,25 @@ Namespace Csv
 
 
     ''' <summary>
+    ''' Reads one record: while a quote is left open, the next line is joined to it, so that a quoted
+    ''' field keeps its line breaks. Nothing at the end of the file.
+    ''' </summary>
+    Private Function ReadRecord() As String
+      Dim record As String = MyBase.ReadLine()
+      While (IsNothing(record) = False) AndAlso (record.Split(""""c).Length Mod 2 = 0)
+        Dim nextLine As String = MyBase.ReadLine()
+        If IsNothing(nextLine) Then
+          Exit While
+        End If
+        record = record & Environment.NewLine & nextLine
+      End While
+      Return record
+    End Function
+
+    ''' <summary>
     ''' A quote toggles quoted mode, so commas inside quotes stay in the field. Outer quotes are
-    ''' removed only when a field starts and ends with one. For example, "x,y",z gives x,y and z,
-    ''' and "a,b," gives three fields.
+    ''' removed only when a field starts and ends with one, and the doubled quotes in it are undoubled.
+    ''' For example, "x,y",z gives x,y and z, and "a,b," gives three fields.
     ''' </summary>
     Protected Overridable Function SplitCSVString(ByVal aTargetValue As String) As String()
       If IsNothing(aTargetValue) = True Then
@@ -231,7 +258,7 @@ Namespace Csv
             '区切るまでの部分を追加する
             Dim part As String = aTargetValue.Substring(partStart, index - partStart)
             If (part.StartsWith("""") = True) AndAlso (part.EndsWith("""") = True) Then
-              parts.Add(part.Substring(1, part.Length - 2))
+              parts.Add(part.Substring(1, part.Length - 2).Replace("""""", """"))
 
             Else
               parts.Add(part)
@@ -260,7 +287,7 @@ Namespace Csv
         Else
           Dim part As String = aTargetValue.Substring(partStart, index - partStart)
           If (part.StartsWith("""") = True) AndAlso (part.EndsWith("""") = True) Then
-            parts.Add(part.Substring(1, part.Length - 2))
+            parts.Add(part.Substring(1, part.Length - 2).Replace("""""", """"))
           Else
             parts.Add(part)
           End If
