@@ -3,7 +3,7 @@ Imports CommonClassLib.Accessor.Csv
 Imports CommonClassLib.Accessor.Csv.Datas
 Imports CommonClassLib.WindowsFile
 
-''' <summary> Jobs 5 to 7 on files in a folder of their own. </summary>
+''' <summary> The CSV reading and writing, on files in a folder of their own. </summary>
 Public Class CsvTests
   Implements IDisposable
 

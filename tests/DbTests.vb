@@ -3,7 +3,7 @@ Imports CommonClassLib.Initialize
 Imports CommonClassLib.Types.Db
 Imports CommonClassLib.Types.Db.Tables
 
-''' <summary> Jobs 1 to 4 against the real PostgreSQL named by PGHOST, PGPORT, PGUSER, PGPASSWORD and PGDATABASE. </summary>
+''' <summary> The PostgreSQL accessor against the real server named by PGHOST, PGPORT, PGUSER, PGPASSWORD and PGDATABASE. </summary>
 Public Class DbTests
   Implements IDisposable
 
