@@ -164,11 +164,9 @@ Namespace Csv
 
         With aTargetTable
           .Rows.Clear()
-          Dim rowCount As Integer = 0
           Dim isEof As Boolean = False
           While (isEof = False)
             Dim strReadLine As String = Me.ReadRecord()
-            rowCount += 1
 
             If IsNothing(strReadLine) Then
               ' Reading ends at the first Nothing line. An empty line does not end it; it gives a
@@ -183,7 +181,7 @@ Namespace Csv
               Dim index As Integer = 0
               ' Fields past the column count are dropped and missing ones stay DBNull: with three
               ' columns, "a,b" leaves the third DBNull and "a,b,c,d" loses "d".
-              For index = 0 To CType(.Columns.Count - 1, Integer)
+              For index = 0 To .Columns.Count - 1
                 If index <= strSplitValues.Length - 1 Then
 
                   If IsNothing(strSplitValues(index)) Then
