@@ -34,9 +34,9 @@ Namespace Csv
 
         Dim strForOutput As String() = CType(columnNames.ToArray(GetType(String)), String())
         ' Names are joined in column order, quoted as QuoteField says.
-        Dim strReadLine As String = String.Join(",", strForOutput)
+        Dim strWriteLine As String = String.Join(",", strForOutput)
 
-        MyBase.WriteLine(strReadLine)
+        MyBase.WriteLine(strWriteLine)
 
       Catch ex As Exception
         Throw ex
@@ -74,9 +74,9 @@ Namespace Csv
 
           'String配列化する
           Dim strForOutput As String() = CType(itemDatas.ToArray(GetType(String)), String())
-          Dim strReadLine As String = String.Join(",", strForOutput)
+          Dim strWriteLine As String = String.Join(",", strForOutput)
 
-          MyBase.WriteLine(strReadLine)
+          MyBase.WriteLine(strWriteLine)
 
         Catch ex As Exception
           Throw ex
