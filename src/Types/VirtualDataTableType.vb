@@ -37,8 +37,7 @@ Namespace Global.CommonClassLib.Types
     Public Function NewRow() As DataRow
       If Me.IsCreated = False Then
         Dim newDataTable As New DataTable(Me.TableName)
-        Dim columns As DataColumnCollection = newDataTable.Columns
-        Me.SetColumns(columns)
+        Me.SetColumns(newDataTable.Columns)
         Me.MyDataTable = newDataTable
         Me.Created = True
       End If
